@@ -19,7 +19,7 @@ Public Class IdiomasNet
         For Each c In form.Controls
             ' An error on one control is ignored so the rest of the form still gets translated.
             On Error Resume Next
-            If c.HasChildren Then
+            If c.HasChildren And Not TypeOf c Is DataGridView Then
                 tSetHijos(c)
             Else
                 tSetHijC(c)
@@ -33,7 +33,7 @@ Public Class IdiomasNet
         Dim tControl As Control
         For Each tControl In c.Controls
             On Error Resume Next
-            If tControl.HasChildren Then
+            If tControl.HasChildren And Not TypeOf tControl Is DataGridView Then
                 tSetHijos(tControl)
             Else
                 tSetHijC(tControl)
