@@ -494,7 +494,7 @@ Public Class ColorearNet
 
         While dr.Read
 
-            resultado.Add(dr!campo)
+            resultado.Add(dr("Campo" & Procedimiento))
 
         End While
 
@@ -1145,7 +1145,7 @@ Public Class ColorearNet
 
             ' IDs are assigned here as MAX(id) + 1 and then incremented for each inserted caption;
             ' a null maximum starts at 1.
-            indicador = IIf(IsDBNull(dr!max), 0, dr!max) + 1
+            indicador = IIf(IsDBNull(dr(0)), 0, dr(0)) + 1
 
 
         End If
