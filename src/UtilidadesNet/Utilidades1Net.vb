@@ -981,7 +981,7 @@ Public Class Utilidades1Net
 
         Dim idproc1 = BD.GrabacionBD("UPDATE NUMSER SET " & disco1 & " WHERE c11 = '" & _
         cifrar(disco_num, "c1") & "' AND ok2 = '" & cifrar(ProcessCode, "c1") & "'")
-        Dim idproc2 = BD.GrabacionBD("UPDATE DATOS SET " & disco & "' WHERE c11 = '" & _
+        Dim idproc2 = BD.GrabacionBD("UPDATE DATOS SET " & disco & " WHERE c11 = '" & _
         cifrar(disco_num, "c2") & "' AND [ok2] = '" & cifrar(ProcessCode, "c2") & "'")
 
         RegOkWin()
