@@ -7,10 +7,10 @@ Namespace UtilidadesNet
 ''' </summary>
 Public Class ConexionNet
 
-    Private conexion As OleDbConnection
+    Private conexionDatos As OleDbConnection
 
     Public Sub New(ByVal Conexion As OleDbConnection)
-        Me.conexion = Conexion
+        conexionDatos = Conexion
     End Sub
 
     ''' <summary>
@@ -18,7 +18,7 @@ Public Class ConexionNet
     ''' </summary>
     Public Function ConsultaBD_DataTableReader(ByVal sql As String) As DataTableReader
         Dim tabla As New DataTable
-        Dim adaptador As New OleDbDataAdapter(sql, conexion)
+        Dim adaptador As New OleDbDataAdapter(sql, conexionDatos)
         adaptador.Fill(tabla)
         Return tabla.CreateDataReader
     End Function
@@ -27,7 +27,7 @@ Public Class ConexionNet
     ''' Returns the number of rows the statement changed.
     ''' </summary>
     Public Function GrabacionBD(ByVal sql As String) As Integer
-        Using comando As New OleDbCommand(sql, conexion)
+        Using comando As New OleDbCommand(sql, conexionDatos)
             Return comando.ExecuteNonQuery()
         End Using
     End Function
