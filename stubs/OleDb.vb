@@ -52,12 +52,10 @@ Public Class OleDbCommand
     End Sub
 
     ''' <summary>
-    ''' As in OLE DB, the connection must already be open.
+    ''' As in OLE DB, the connection must already be open: SQLite throws InvalidOperationException
+    ''' otherwise.
     ''' </summary>
     Public Function ExecuteNonQuery() As Integer
-        If comando.Connection Is Nothing OrElse comando.Connection.State <> ConnectionState.Open Then
-            Throw New InvalidOperationException("ExecuteNonQuery requires an open Connection.")
-        End If
         Return comando.ExecuteNonQuery()
     End Function
 
