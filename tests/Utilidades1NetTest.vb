@@ -16,6 +16,7 @@ Public Class Utilidades1NetTest
         Thread.CurrentThread.CurrentCulture = New CultureInfo("es-ES")
         Try
             Assert.Equal(New Date(2024, 3, 10), SinBaseDatos().ObtenerFecha("180A3"))
+            Assert.Equal(New Date(1970, 1, 1), SinBaseDatos().ObtenerFecha("1A1E"))
         Finally
             Thread.CurrentThread.CurrentCulture = cultura
         End Try
@@ -91,7 +92,8 @@ Public Class Utilidades1NetTest
     <Fact>
     Public Sub SinLicencia_TipoCeroYFechasDeHoy()
         Dim carpeta As String = Nothing
-        Dim utilidades = Crear(BaseLicencia(carpeta), carpeta)
+        Dim conexion = BaseLicencia(carpeta)
+        Dim utilidades = Crear(conexion, carpeta)
         Assert.Equal(0, utilidades.ObtenerTipoLic())
         Assert.False(utilidades.LicCompleta())
         Assert.Equal(Date.Today, utilidades.obtenerF_Instalacion().Date)
@@ -100,6 +102,8 @@ Public Class Utilidades1NetTest
         Assert.True(utilidades.ComprobarFechas(2))
         Assert.True(utilidades.ComprobarFechas(8))
         Assert.False(utilidades.ComprobarFechas(5))
+        Ejecutar(conexion, "INSERT INTO Numser (c11, ok2) VALUES (?, ?)", C1(DiscoNum), C1(Proceso))
+        Assert.Equal(0, utilidades.ObtenerTipoLic())
     End Sub
 
     <Fact>

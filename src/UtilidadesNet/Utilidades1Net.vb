@@ -152,7 +152,7 @@ Public Class Utilidades1Net
         Dim procesador As String = cifrar(ProcessCode, "c1")
 
         Dim datos As DataTableReader = BD.ConsultaBD_DataTableReader("Select c7 from Numser where c11 = '" & disco & "' AND ok2 = '" & procesador & "'")
-        If datos.Read Then sTipoLic = CStr(IIf(IsDBNull(datos("c7")), 0, datos("c7")))
+        If datos.Read Then sTipoLic = CStr(IIf(IsDBNull(datos("c7")), "", datos("c7")))
 
         If sTipoLic.Length > 0 Then
             tipolic = CInt(Descifrar(sTipoLic.Substring(2, 1), "c1"))
@@ -307,7 +307,7 @@ Public Class Utilidades1Net
     ''' </summary>
     Private Function primario(ByVal cad As Object) As Date
 
-        Dim text As String = "01011970"
+        Dim text As String = "01-01-1970"
 
         If Len(cad) = 5 Then
             text = ultimo(Mid(CStr(cad), 3, 1) & Mid(CStr(cad), 4, 1))
