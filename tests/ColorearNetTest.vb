@@ -69,10 +69,24 @@ Public Class ColorearNetTest
         interior.Controls.Add(corta)
         datos.Controls.AddRange({interior, etiqueta, texto, nuevo, guardar, borrar, otro, grid, linea})
         propio.Controls.Add(etiquetaPropia)
-        form.Controls.AddRange({datos, cabecera, pie, propio})
+        Dim logo As New PictureBox With {.Name = "LogoFrame2"}
+        form.Controls.AddRange({datos, cabecera, pie, propio, logo})
+        Dim carpetaLogo As String = IO.Path.Combine(Application.StartupPath, "ArchivosConfiguracion")
+        Dim carpetaNueva As Boolean = Not IO.Directory.Exists(carpetaLogo)
+        IO.Directory.CreateDirectory(carpetaLogo)
+        Dim archivoLogo As String = IO.Path.Combine(carpetaLogo, "logo_" & Guid.NewGuid().ToString("N") & ".png")
+        Using imagen As New Bitmap(3, 2)
+            imagen.Save(archivoLogo, Imaging.ImageFormat.Png)
+        End Using
+        Ejecutar(conexion, "INSERT INTO empresas VALUES (?)", IO.Path.GetFileName(archivoLogo))
         Dim colorear As New ColorearNet(conexion, Disco, Proc, "Ventas-2")
 
-        colorear.ColorearFormulario(form)
+        Try
+            colorear.ColorearFormulario(form)
+        Finally
+            IO.File.Delete(archivoLogo)
+            If carpetaNueva Then IO.Directory.Delete(carpetaLogo)
+        End Try
 
         Assert.Equal(Rojo(1), datos.BackColor)
         Assert.Equal(Rojo(2), interior.BackColor)
@@ -90,6 +104,7 @@ Public Class ColorearNetTest
         Assert.Equal(Rojo(8), grid.ColumnHeadersDefaultCellStyle.BackColor)
         Assert.Equal(Rojo(10), grid.DefaultCellStyle.SelectionBackColor)
         Assert.Equal(Color.Navy, linea.BackColor)
+        Assert.Equal(New Size(3, 2), logo.Image.Size)
         Assert.False(borrar.Enabled)
         Assert.True(otro.Enabled)
         Dim titulos = Leer(conexion, "SELECT Titulo FROM coloreartitulossql WHERE id IS NOT NULL ORDER BY id")

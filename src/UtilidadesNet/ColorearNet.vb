@@ -799,8 +799,8 @@ Public Class ColorearNet
 
                             If dr.Read Then
 
-                                If System.IO.File.Exists(Application.StartupPath & "\ArchivosConfiguracion\" & dr("LogoFrame2")) Then
-                                    Picture.Load(Application.StartupPath & "\ArchivosConfiguracion\" & dr("LogoFrame2"))
+                                If System.IO.File.Exists(IO.Path.Combine(Application.StartupPath, "ArchivosConfiguracion", dr("LogoFrame2"))) Then
+                                    Picture.Load(IO.Path.Combine(Application.StartupPath, "ArchivosConfiguracion", dr("LogoFrame2")))
 
                                 End If
 
@@ -1008,8 +1008,8 @@ Public Class ColorearNet
 
                             If dr.Read Then
 
-                                If System.IO.File.Exists(Application.StartupPath & "\ArchivosConfiguracion\" & dr("LogoFrame2")) Then
-                                    Picture.Load(Application.StartupPath & "\ArchivosConfiguracion\" & dr("LogoFrame2"))
+                                If System.IO.File.Exists(IO.Path.Combine(Application.StartupPath, "ArchivosConfiguracion", dr("LogoFrame2"))) Then
+                                    Picture.Load(IO.Path.Combine(Application.StartupPath, "ArchivosConfiguracion", dr("LogoFrame2")))
 
                                 End If
 
