@@ -1115,10 +1115,10 @@ Public Class ColorearNet
 
     Private Sub EscribirTitulo(ByVal titulo As String)
 
-        ' Single-character captions are ignored.
+        ' Single-character captions, and those with no letter or digit, are ignored.
         If titulo.Length > 1 Then
 
-            Dim r As New System.Text.RegularExpressions.Regex("(^[a-záéíóúñ0-9A-ZÁÉÍÓÚÑ]?)+")
+            Dim r As New System.Text.RegularExpressions.Regex("([a-záéíóúñ0-9A-ZÁÉÍÓÚÑ])+")
             Dim mc As System.Text.RegularExpressions.MatchCollection = r.Matches(LCase(titulo)) ‘aqui lo pasamos en minuscula para que la reconozca
 
             If Not mc.Count <= 0 Then
