@@ -12,7 +12,9 @@ Public Class IdiomasNetTest
         Dim pic As New Label With {.Name = "Pic", .Text = "Nombre"}
         Dim grid As New DataGridView
         grid.Columns.Add("precio", "Precio")
-        panel.Controls.AddRange({etiqueta, boton, sinFila, pic})
+        Dim gridEnPanel As New DataGridView
+        gridEnPanel.Columns.Add("nombre", "Nombre")
+        panel.Controls.AddRange({etiqueta, boton, sinFila, pic, gridEnPanel})
         form.Controls.AddRange({panel, grid})
 
         Call New IdiomasNet().TraducirFormulario(conexion, form)
@@ -20,6 +22,7 @@ Public Class IdiomasNetTest
         Assert.Equal("Name", etiqueta.Text)
         Assert.Equal("Save", boton.Text)
         Assert.Equal("Price", grid.Columns(0).HeaderText)
+        Assert.Equal("Name", gridEnPanel.Columns(0).HeaderText)
         Assert.Equal("Otro", sinFila.Text)
         Assert.Equal("Nombre", pic.Text)
     End Sub
