@@ -816,7 +816,7 @@ Public Class ColorearNet
             ' control, including lines and "NoColoreable" ones.
             If recogerTitulos Then
 
-                Recolorear(c)
+                RecogerTitulosDeControl(c)
 
             End If
 
@@ -833,7 +833,7 @@ Public Class ColorearNet
 
     End Sub
 
-    Private Sub AplicarColorHijos(ByRef contenedor As Control, cant As Integer)
+    Private Sub AplicarColorHijos(ByRef contenedor As Control, nivel As Integer)
 
         Dim colores(3) As String
         Dim coloresMarco(3) As String
@@ -841,7 +841,7 @@ Public Class ColorearNet
 
         coloresMarco = Split(colorMarcoBoton, “,”) ‘color de los bordes de los botones
 
-        Select Case cant
+        Select Case nivel
 
             Case 1
                 colorFondo = colorPadre
@@ -878,7 +878,7 @@ Public Class ColorearNet
 
                         ' Depth decides the container background: level 1 uses colorPadre, 2
                         ' colorHijo, 3 colorNieto, 4 and deeper colorBisNieto.
-                        AplicarColorHijos(c, cant + 1)
+                        AplicarColorHijos(c, nivel + 1)
                     End If
                 End If
                 If Not c.Tag.ToString.Contains("NoColoreable") Then
@@ -1021,7 +1021,7 @@ Public Class ColorearNet
             End If
             If recogerTitulos Then
 
-                Recolorear(c)
+                RecogerTitulosDeControl(c)
 
             End If
 
@@ -1076,7 +1076,7 @@ Public Class ColorearNet
 
     End Sub
 
-    Private Sub Recolorear(elemento As Control)
+    Private Sub RecogerTitulosDeControl(elemento As Control)
 
         ' These menu item names are never recorded. Every other control contributes its Text, and
         ' a grid contributes each non-empty column header instead.
