@@ -65,9 +65,7 @@ Public Class ColorearNet
         Get
             Try
 
-                ' The declared size does not matter because Split replaces the array.
-                Dim partes(3) As String
-                partes = Split(colorPadre, “,”)
+                Dim partes As String() = Split(colorPadre, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -83,8 +81,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorHijo, “,”)
+                Dim partes As String() = Split(colorHijo, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -99,8 +96,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorNieto, “,”)
+                Dim partes As String() = Split(colorNieto, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -115,8 +111,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorBisNieto, “,”)
+                Dim partes As String() = Split(colorBisNieto, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -132,8 +127,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorTextBox, “,”)
+                Dim partes As String() = Split(colorTextBox, “,”)
 
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
@@ -153,8 +147,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorFondoBoton, “,”)
+                Dim partes As String() = Split(colorFondoBoton, “,”)
 
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
@@ -175,8 +168,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorLetra, “,”)
+                Dim partes As String() = Split(colorLetra, “,”)
 
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
@@ -195,8 +187,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorZoom1, “,”)
+                Dim partes As String() = Split(colorZoom1, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -213,8 +204,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorZoom2, “,”)
+                Dim partes As String() = Split(colorZoom2, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -231,8 +221,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorZoom3, “,”)
+                Dim partes As String() = Split(colorZoom3, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -249,8 +238,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorZoom4, “,”)
+                Dim partes As String() = Split(colorZoom4, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -267,8 +255,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorBarras, “,”)
+                Dim partes As String() = Split(colorBarras, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -285,8 +272,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorFoco, “,”)
+                Dim partes As String() = Split(colorFoco, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -303,8 +289,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorResalto, “,”)
+                Dim partes As String() = Split(colorResalto, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -321,8 +306,7 @@ Public Class ColorearNet
             Try
 
 
-                Dim partes(3) As String
-                partes = Split(colorMarcoBoton, “,”)
+                Dim partes As String() = Split(colorMarcoBoton, “,”)
 
                 Return System.Drawing.Color.FromArgb(partes(0), partes(1), partes(2))
 
@@ -397,8 +381,7 @@ Public Class ColorearNet
             sql = "SELECT * FROM CONFIGURACION_COLOREARas WHERE ID = " & indicador
             Dim DA As New OleDb.OleDbDataAdapter(sql, conexionDatos)
             Dim DT As New DataTable
-            Dim filas As Integer
-            filas = DA.Fill(DT)
+            DA.Fill(DT)
             dr = DT.CreateDataReader
 
             If dr.Read Then
@@ -617,9 +600,8 @@ Public Class ColorearNet
 
 
         Dim colores(3) As String
-        Dim coloresMarco(3) As String
 
-        coloresMarco = Split(colorMarcoBoton, “,”) ‘color de los bordes de los botones
+        Dim coloresMarco As String() = Split(colorMarcoBoton, “,”) ‘color de los bordes de los botones
 
 
         Dim c As Control
@@ -836,10 +818,9 @@ Public Class ColorearNet
     Private Sub AplicarColorHijos(ByRef contenedor As Control, nivel As Integer)
 
         Dim colores(3) As String
-        Dim coloresMarco(3) As String
         Dim colorFondo As String
 
-        coloresMarco = Split(colorMarcoBoton, “,”) ‘color de los bordes de los botones
+        Dim coloresMarco As String() = Split(colorMarcoBoton, “,”) ‘color de los bordes de los botones
 
         Select Case nivel
 
@@ -1036,7 +1017,7 @@ Public Class ColorearNet
     Public Sub AumentarIndicecol()
 
         Dim sql As String
-        Dim cmd As New System.Data.OleDb.OleDbCommand
+        Dim cmd As System.Data.OleDb.OleDbCommand = Nothing
         Dim dr As System.Data.DataTableReader = Nothing
         Dim resultado As Integer = 1
         Dim maximo As Integer = ObtenerIndicecol()
@@ -1096,8 +1077,7 @@ Public Class ColorearNet
 
 
             If TypeOf elemento Is DataGridView Then
-                Dim DGV As New DataGridView
-                DGV = elemento
+                Dim DGV As DataGridView = elemento
                 Dim c As DataGridViewColumn
                 For Each c In DGV.Columns
                     If c.HeaderText.Length > 0 Then EscribirTitulo(c.HeaderText)

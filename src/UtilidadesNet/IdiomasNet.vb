@@ -58,8 +58,7 @@ Public Class IdiomasNet
        c.Name = "tvAdmin" Or c.Name = "Pic" Or c.Name = "vcPopup1" Or c.Name = "LineaVertical" Or c.Name = "LineaHorizontal" Then
         Else
             If TypeOf c Is DataGridView Then
-                Dim grid As New DataGridView
-                grid = c
+                Dim grid As DataGridView = c
                 For Each columna As DataGridViewColumn In grid.Columns
                     ' Empty headers are skipped, so no lookup is made for them.
                     If columna.HeaderText.Length > 0 Then
