@@ -35,7 +35,6 @@ Public Class ColorearNet
     Private procActual As String
     Private llamadorActual As String
     Private recogerTitulos As Boolean = True
-    Private contadorTitulos As Long
     Private restricciones As List(Of String)
 
     ''' <summary>

@@ -5,7 +5,6 @@ Namespace UtilidadesNet
 Public Class IdiomasNet
 
     Private objIdiomas As ConexionNet
-    Private conn As OleDbConnection
 
     ''' <summary>
     ''' Containers are only descended into; their own caption is never translated, just their
@@ -13,7 +12,6 @@ Public Class IdiomasNet
     ''' </summary>
     Public Sub TraducirFormulario(ByVal Conexion As OleDbConnection, ByRef form As Form)
         ' Si tiene hijos seteamos sus Caption
-        conn = Conexion
         Dim c As Control
         objIdiomas = New ConexionNet(Conexion)
         For Each c In form.Controls
