@@ -43,9 +43,6 @@ Public Class OleDbCommand
 
     Public ReadOnly Property Parameters As New OleDbParameterCollection(comando.Parameters)
 
-    Public Sub New()
-    End Sub
-
     Public Sub New(ByVal sql As String, ByVal conexion As OleDbConnection)
         comando.CommandText = OleDbConnection.ComoSqlite(sql)
         comando.Connection = conexion.Sqlite
